@@ -8,11 +8,23 @@ Imports System.Web.UI.WebControls.WebControl
 Imports System.Web.UI.HtmlControls.HtmlTableRow
 
 Public Class clsTestGengou
-    Inherits System.Web.UI.Page
+    Inherits clsBasePage
     '----------------------------------------------------------------
     '元号
     '----------------------------------------------------------------
     Public CulJP As JapaneseCulture
+
+    'AutoEventWireupで呼ばれる
+    Private Sub Page_Load(sender As Object, e As EventArgs)
+        Dim wFormat As DateTimeFormatInfo = New CultureInfo("ja-JP").DateTimeFormat
+        wFormat.Calendar = New JapaneseCalendar()
+        CulJP = New JapaneseCulture(wFormat)
+        CulJP.EraMaster = New MasterEra(Me)
+        Dim wErrMsg As String = ""
+        CulJP.EraMaster.GetTableEra(wErrMsg)
+        CulJP.EraInfo = CulJP.EraMaster.GetEraInfo()
+        Call test()
+    End Sub
 
     Public Sub test()
         Call testParseEra2019("昭和64年1月7日")
@@ -40,6 +52,7 @@ Public Class clsTestGengou
     End Sub
 
     Private Sub DebugWiteLine(pValue As String)
+        Response.Write(HttpUtility.HtmlEncode(pValue) & "<br />" & vbCrLf)
     End Sub
 
 End Class
