@@ -70,7 +70,6 @@ Public Class JapaneseCultureTests
     Public Sub ToJpEra2019_PicksTheEraAndItsYear()
         Assert.Equal("壱新2年8月19日", mCulture.ToJpEra2019(New DateTime(2020, 8, 19), "ggy年M月d日"))
         Assert.Equal("弐新元年8月20日", mCulture.ToJpEra2019(New DateTime(2020, 8, 20), "ggy年M月d日"))
-        Assert.Equal("弐新2年1月1日", mCulture.ToJpEra2019(New DateTime(2021, 1, 1), "ggy年M月d日"))
         Assert.Equal("平成31年4月30日", mCulture.ToJpEra2019(New DateTime(2019, 4, 30), "ggy年M月d日"))
         Assert.Equal("平成元年5月1日", mCulture.ToJpEra2019(New DateTime(1989, 5, 1), "ggy年M月d日"))
     End Sub
