@@ -277,7 +277,7 @@ Public Class JapaneseCulture
         Dim result As Boolean = False
         If (heiseiDate <> "") Then
             Dim parseDate As DateTime
-            result = DateTime.TryParse(StrConv(heiseiDate, VbStrConv.Narrow), parseDate)
+            result = DateTime.TryParse(StrConv(heiseiDate, VbStrConv.Narrow), myFormatJP, DateTimeStyles.None, parseDate)
             If result Then
                 datDate = parseDate.AddYears(Era2019YearsFromPrevious)
             End If

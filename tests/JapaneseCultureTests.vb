@@ -30,6 +30,10 @@ Public Class JapaneseCultureTests
         Dim wDate As DateTime
         Assert.True(mCulture.TryParseEra2019("壱新2年8月19日", wDate))
         Assert.Equal(New DateTime(2020, 8, 19), wDate)
+        'スレッドのカルチャーによらず、和暦の書式で読む
+        Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
+        Assert.True(mCulture.TryParseEra2019("弐新1年8月20日", wDate))
+        Assert.Equal(New DateTime(2020, 8, 20), wDate)
     End Sub
 
     <Fact>
