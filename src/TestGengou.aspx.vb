@@ -45,13 +45,13 @@ Public Class clsTestGengou
         Try
             ' CulJP must be assigned before test runs. Any parse exception is reported as "変換不可".
             Dim wMyDate As DateTime = CulJP.ParseEra2019(pStrDate)
-            DebugWiteLine(pStrDate & " " & wMyDate.ToLongDateString)
+            DebugWriteLine(pStrDate & " " & wMyDate.ToLongDateString)
         Catch ex As Exception
-            DebugWiteLine(pStrDate & " 変換不可")
+            DebugWriteLine(pStrDate & " 変換不可")
         End Try
     End Sub
 
-    Private Sub DebugWiteLine(pValue As String)
+    Private Sub DebugWriteLine(pValue As String)
         Response.Write(HttpUtility.HtmlEncode(pValue) & "<br />" & vbCrLf)
     End Sub
 
