@@ -102,7 +102,7 @@ Public Class JapaneseCulture
         myFormatJP = formatInfo
     End Sub
 
-    Private Function convartJPText(ByRef strValue As String, ByRef datValue As DateTime, ByRef useFirstYearText As Boolean) As String
+    Private Function convertJPText(ByRef strValue As String, ByRef datValue As DateTime, ByRef useFirstYearText As Boolean) As String
         If (useFirstYearText = False) Then
             Return strValue
         End If
@@ -299,7 +299,7 @@ Public Class JapaneseCulture
         Else
             strDate = wDate.ToString(strFormat, myFormatJP)
         End If
-        strDate = convartJPText(strDate, wDate, True)
+        strDate = convertJPText(strDate, wDate, True)
 
         Return strDate
     End Function
